@@ -81,7 +81,7 @@ namespace Revit.GARRILOR
                 // An install-manager settings file that no longer has its .addin file is treated
                 // as uninstalled. The settings file and the old per-user .addin are removed and no
                 // ribbon is built, but the event handlers are still attached below.
-                if (!File.Exists(AddInFilePath) && FileRoutines.GetValueFromUpdateIni("CreatedByInstallManager2022", IniFilePath) == "True")
+                if (!File.Exists(AddInFilePath) && ReadValueFromIni("CreatedByInstallManager2022", IniFilePath) == "True")
                 {
                     try
                     {
@@ -619,11 +619,11 @@ namespace Revit.GARRILOR
 
                 if (File.Exists(UpdateSettingsFilePathFull))
                 {
-                    ParameterTransformer = FileRoutines.GetValueFromUpdateIni(VersionYear + "ParameterXfmr", UpdateSettingsFilePathFull);
-                    AddIns = FileRoutines.GetValueFromUpdateIni(VersionYear +"AddIns", UpdateSettingsFilePathFull);
-                    Bridge = FileRoutines.GetValueFromUpdateIni(VersionYear + "Bridge", UpdateSettingsFilePathFull);
-                    FormGraph = FileRoutines.GetValueFromUpdateIni(VersionYear + "FormGraph", UpdateSettingsFilePathFull);
-                    Ribbon = FileRoutines.GetValueFromUpdateIni(VersionYear + "Ribbon", UpdateSettingsFilePathFull);
+                    ParameterTransformer = ReadValueFromIni(VersionYear + "ParameterXfmr", UpdateSettingsFilePathFull);
+                    AddIns = ReadValueFromIni(VersionYear +"AddIns", UpdateSettingsFilePathFull);
+                    Bridge = ReadValueFromIni(VersionYear + "Bridge", UpdateSettingsFilePathFull);
+                    FormGraph = ReadValueFromIni(VersionYear + "FormGraph", UpdateSettingsFilePathFull);
+                    Ribbon = ReadValueFromIni(VersionYear + "Ribbon", UpdateSettingsFilePathFull);
                 }
                 else
                 {
@@ -631,11 +631,11 @@ namespace Revit.GARRILOR
                     // get the default versions instead of nulls.
                     FileRoutines.CreateNewUpdateIni();
 
-                    ParameterTransformer = FileRoutines.GetValueFromUpdateIni(VersionYear + "ParameterXfmr", UpdateSettingsFilePathFull);
-                    AddIns = FileRoutines.GetValueFromUpdateIni(VersionYear + "AddIns", UpdateSettingsFilePathFull);
-                    Bridge = FileRoutines.GetValueFromUpdateIni(VersionYear + "Bridge", UpdateSettingsFilePathFull);
-                    FormGraph = FileRoutines.GetValueFromUpdateIni(VersionYear + "FormGraph", UpdateSettingsFilePathFull);
-                    Ribbon = FileRoutines.GetValueFromUpdateIni(VersionYear + "Ribbon", UpdateSettingsFilePathFull);
+                    ParameterTransformer = ReadValueFromIni(VersionYear + "ParameterXfmr", UpdateSettingsFilePathFull);
+                    AddIns = ReadValueFromIni(VersionYear + "AddIns", UpdateSettingsFilePathFull);
+                    Bridge = ReadValueFromIni(VersionYear + "Bridge", UpdateSettingsFilePathFull);
+                    FormGraph = ReadValueFromIni(VersionYear + "FormGraph", UpdateSettingsFilePathFull);
+                    Ribbon = ReadValueFromIni(VersionYear + "Ribbon", UpdateSettingsFilePathFull);
                 }
 
                 //Web Update Check
@@ -660,11 +660,11 @@ namespace Revit.GARRILOR
                 string FilesWithUpdates = "Temp";
                 if (File.Exists(WebUpdateIni))
                 {
-                    WebParameterTransformer = FileRoutines.GetValueFromUpdateIni(VersionYear + "ParameterXfmr", WebUpdateIni);
-                    WebAddIns = FileRoutines.GetValueFromUpdateIni(VersionYear + "AddIns", WebUpdateIni);
-                    WebBridge = FileRoutines.GetValueFromUpdateIni(VersionYear + "Bridge", WebUpdateIni);
-                    WebFormGraph = FileRoutines.GetValueFromUpdateIni(VersionYear + "FormGraph", WebUpdateIni);
-                    WebRibbon = FileRoutines.GetValueFromUpdateIni(VersionYear +"Ribbon", WebUpdateIni);
+                    WebParameterTransformer = ReadValueFromIni(VersionYear + "ParameterXfmr", WebUpdateIni);
+                    WebAddIns = ReadValueFromIni(VersionYear + "AddIns", WebUpdateIni);
+                    WebBridge = ReadValueFromIni(VersionYear + "Bridge", WebUpdateIni);
+                    WebFormGraph = ReadValueFromIni(VersionYear + "FormGraph", WebUpdateIni);
+                    WebRibbon = ReadValueFromIni(VersionYear +"Ribbon", WebUpdateIni);
 
                     // The concatenated web versions act as a fingerprint of this release. It is
                     // what gets stored as the version to skip and compared against it.
@@ -688,7 +688,7 @@ namespace Revit.GARRILOR
 
                 LocalIni = myDocsPath + "\\BradeRia Files\\RFSettings.ini";
 
-                SkipUpDate = FileRoutines.GetValueFromUpdateIni(VersionYear + "UpdateVersionToSkip", LocalIni);
+                SkipUpDate = ReadValueFromIni(VersionYear + "UpdateVersionToSkip", LocalIni);
                 //Compare web version to the local version to skip
                 if (FilesWithUpdates == SkipUpDate)
                 {
@@ -812,7 +812,7 @@ namespace Revit.GARRILOR
                         {
                             // Declining stores the current fingerprint, which suppresses the
                             // prompt until the web ini changes.
-                            FileRoutines.WriteorCreateValueAndIni(LocalIni, VersionYear + "UpdateVersionToSkip", FilesWithUpdates);
+                            WriteorCreateValueAndIni(LocalIni, VersionYear + "UpdateVersionToSkip", FilesWithUpdates);
                             MessageBox.Show("Skipped.  Use the Get Updates button at any time to manually update.  You can also download the latest .exe installer from www.tools-vendor.example to receive the latest features.", "BradeRia Update Skipped");
                         }
                     }

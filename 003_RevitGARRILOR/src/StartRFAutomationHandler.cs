@@ -14,7 +14,7 @@ namespace Revit.GARRILOR
 
         public void Execute(Autodesk.Revit.UI.UIApplication uiapp)
         {
-            var CommandNamespace = "Revit.GARRILOR.UpdateRFAutomation";
+            var CommandNamespace = "Revit.GARRILOR.RFAutomation";
             // The companion library must sit beside this assembly; if the file is not named
             // 2022Ribbon.dll, the path is unchanged.
             var currentDLL = typeof(GARRILORRibbon).Assembly.Location.Replace("2022Ribbon.dll", "2022Bridge.dll");

@@ -91,7 +91,7 @@ Public Class MainWindow
                 Dim myDFStoryboard As Storyboard = New Storyboard()
                 myDFStoryboard.Children.Add(myDFAnimation)
 
-                Storyboard.SetTargetName(myDFAnimation, myAngleRotation.Name)
+                Storyboard.SetTargetName(myDFAnimation, "myAngleRotation")
                 Storyboard.SetTargetProperty(myDFAnimation, New PropertyPath(AxisAngleRotation3D.AngleProperty))
                 ' Start the animation.
                 myDFStoryboard.Begin(Me)
@@ -395,7 +395,7 @@ RetryUpdate:
 
                         LabelMessage = "Keep this window open and close Revit to continue..."
                         Dispatcher.BeginInvoke(New UpdateUIDelegate(AddressOf UpdateUI))
-                        Threading.Thread.Sleep(3000)
+                        System.Threading.Thread.Sleep(3000)
 
                         GoTo RetryUpdate
 
