@@ -52,9 +52,14 @@ namespace RevitHost
             var controlled = new UIControlledApplication(app);
             Say("Host " + app.VersionNumber + " (build " + app.VersionBuild + ") started for user " + app.Username);
 
-            var timer = new Timer { Interval = 100 };
-            timer.Tick += (s, e) => Tick();
-            timer.Start();
+            // Two timers: a Mono timer does not fire again while its own Tick runs, and a
+            // handler may show a modal message box that must still be answered.
+            var answerTimer = new Timer { Interval = 100 };
+            answerTimer.Tick += (s, e) => AnswerForms();
+            answerTimer.Start();
+            var idleTimer = new Timer { Interval = 100 };
+            idleTimer.Tick += (s, e) => Tick();
+            idleTimer.Start();
 
             var applications = new List<IExternalApplication>();
             var xml = new XmlDocument();
@@ -135,7 +140,6 @@ namespace RevitHost
 
         private static void Tick()
         {
-            AnswerForms();
             if (pumpContext == null || runningHandler) return;
             var handler = ExternalEvent.TakeNextPending();
             if (handler != null)
