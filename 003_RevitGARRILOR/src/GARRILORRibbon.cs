@@ -1910,12 +1910,11 @@ namespace Revit.GARRILOR
                     // be found by the writer but not by this reader.
                     if (Strings.InStr(WithEveryPeriod[i],  "[" + ParameterName + "]=", CompareMethod.Binary) > 0)
                     {
-                        // Strings.Mid is 1-based, so starting at name length + 4 skips "[", the
-                        // name, "]" and "=" (three chars) and lands on the first value char.
-                        // Example: "[ToolBarName]=BradeRia" has name length 11, Mid from 15
-                        // returns "BradeRia". This assumes the key starts at column 1; leading
-                        // text before "[" would shift the value.
-                        ReadValue = Strings.Mid(WithEveryPeriod[i], (Strings.Len(ParameterName) + 4));
+                        // Strings.Mid is 1-based, so starting at the key's position + name length
+                        // + 3 skips "[", the name, "]" and "=" and lands on the first value char.
+                        // Example: "[ToolBarName]=BradeRia" has the key at 1 and name length 11,
+                        // Mid from 15 returns "BradeRia"; text before "[" is skipped too.
+                        ReadValue = Strings.Mid(WithEveryPeriod[i], Strings.InStr(WithEveryPeriod[i], "[" + ParameterName + "]=", CompareMethod.Binary) + Strings.Len(ParameterName) + 3);
                         break;
                     }
                 }

@@ -94,7 +94,13 @@ namespace Autodesk.Revit.ApplicationServices
             }
             if (activate) ActiveDocument = open;
             var opened = DocumentOpened;
-            if (opened != null) opened(this, new DocumentOpenedEventArgs(open));
+            if (opened != null)
+                foreach (EventHandler<DocumentOpenedEventArgs> handler in opened.GetInvocationList())
+                {
+                    // The host reports a handler that throws and goes on, as it does for add-ins.
+                    try { handler(this, new DocumentOpenedEventArgs(open)); }
+                    catch (Exception ex) { Report("A DocumentOpened handler threw " + ex.GetType().Name + ": " + ex.Message); }
+                }
             return open;
         }
 

@@ -31,6 +31,13 @@ namespace RevitHost
 
         private static void Say(string text) { Console.WriteLine("[host] " + text); }
 
+        private static string Describe(Exception ex)
+        {
+            ex = ex.GetBaseException();
+            var missing = ex as FileNotFoundException;
+            return ex.GetType().Name + ": " + ex.Message + (missing != null && missing.FileName != null ? " (" + missing.FileName + ")" : "");
+        }
+
         private static int Main(string[] args)
         {
             if (args.Length == 0)
@@ -44,7 +51,7 @@ namespace RevitHost
             {
                 if (args[i] == "--command") command = args[++i];
                 else if (args[i] == "--click") clicks.Enqueue(args[++i]);
-                else models.Add(args[i]);
+                else models.Add(Path.GetFullPath(args[i]));
             }
 
             var app = new RevitApplication();
@@ -79,7 +86,7 @@ namespace RevitHost
                 }
                 catch (Exception ex)
                 {
-                    Say("Could not load " + className + " from " + assemblyPath + ": " + ex.GetBaseException().Message);
+                    Say("Could not load " + className + " from " + assemblyPath + ": " + Describe(ex));
                 }
             }
             foreach (var panel in controlled.Panels)
@@ -124,7 +131,7 @@ namespace RevitHost
             try { return call(); }
             catch (Exception ex)
             {
-                Say("The add-in threw " + ex.GetBaseException().GetType().Name + ": " + ex.GetBaseException().Message);
+                Say("The add-in threw " + Describe(ex));
                 return Result.Failed;
             }
         }
@@ -149,7 +156,7 @@ namespace RevitHost
                 try { handler.Execute(uiapp); }
                 catch (Exception ex)
                 {
-                    Say("The external event '" + handler.GetName() + "' threw " + ex.GetBaseException().GetType().Name + ": " + ex.GetBaseException().Message);
+                    Say("The external event '" + handler.GetName() + "' threw " + Describe(ex));
                 }
                 runningHandler = false;
                 lastChange = DateTime.Now;
