@@ -1,5 +1,3 @@
-Imports System.Net
-
 ''' <summary>
 ''' The proxy that this run's downloads use: OK sets it (an empty address goes back to the system
 ''' default), Cancel leaves it as it was.

@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Net
-
 ''' <summary>
 ''' Downloads the update files, reporting progress through events. Downloads go through the proxy
 ''' set in ProxySettings, else the system default.

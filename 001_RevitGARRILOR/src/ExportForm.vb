@@ -1,6 +1,3 @@
-Imports Autodesk.Revit.DB
-Imports Autodesk.Revit.UI
-
 ''' <summary>
 ''' Exports the active model and/or its links to a backup folder, as RVT copies and/or NWC files.
 ''' </summary>

@@ -1,6 +1,3 @@
-Imports Autodesk.Revit.DB
-Imports Autodesk.Revit.DB.ExtensibleStorage
-
 ''' <summary>
 ''' Helpers shared by the tools of the Bridge.
 ''' </summary>

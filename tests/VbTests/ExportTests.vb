@@ -1,7 +1,3 @@
-Imports Autodesk.Revit.DB
-Imports Autodesk.Revit.UI
-Imports Revit.GARRILOR
-
 Public Class ExportTaskTests
 
     Private Const MainModel As String = "Link=LinkA.rvt|{0}/LinkA.rvt" & vbLf & "Link=LinkB.rvt|{0}/LinkB.rvt" & vbLf & "View3D={{3D}}" & vbLf & "View3D=Coordination" & vbLf & "CADLink=Site.dwg" & vbLf

@@ -1,7 +1,3 @@
-Imports Autodesk.Revit.DB
-Imports Autodesk.Revit.UI
-Imports Revit.GARRILOR
-
 Public Class RFAutomationRunTests
 
     <Fact>

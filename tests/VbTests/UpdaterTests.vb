@@ -1,7 +1,3 @@
-Imports System.Net
-Imports DaltaZa
-Imports Revit.GARRILOR
-
 Public Class WebFileDownloaderTests
 
     ''' <summary>A small web server of the test's own on 127.0.0.1 that serves Body, or 404 for "/missing".</summary>
