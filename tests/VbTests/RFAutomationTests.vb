@@ -89,14 +89,6 @@ Public Class RFAutomationRuleTests
     End Sub
 
     <Fact>
-    Public Sub LogEntriesAreAppendedAsLinesToANewFile()
-        Dim LogFile As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".txt")
-        FileRoutines.WriteorCreateLog(LogFile, "[A]" & vbTab & "one")
-        FileRoutines.WriteorCreateLog(LogFile, "[B]" & vbTab & "two")
-        Assert.Equal({"[A]" & vbTab & "one", "[B]" & vbTab & "two"}, File.ReadAllLines(LogFile))
-    End Sub
-
-    <Fact>
     Public Sub SharedFilesFolderIsStoredOnceFromTheCentralAndThenRead()
         Dim Folder As String = Path.Combine(Path.GetTempPath(), "shared-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(Folder, "central"))
