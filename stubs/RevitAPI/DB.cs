@@ -25,19 +25,12 @@ namespace Autodesk.Revit.DB
     {
         public ElementId(int id) { IntegerValue = id; }
         public int IntegerValue { get; private set; }
-        public static ElementId InvalidElementId { get { return new ElementId(-1); } }
         public override bool Equals(object obj) { var o = obj as ElementId; return o != null && o.IntegerValue == IntegerValue; }
         public override int GetHashCode() { return IntegerValue; }
         public override string ToString() { return IntegerValue.ToString(); }
     }
 
-    public class ElementSet : IEnumerable
-    {
-        private readonly List<Element> items = new List<Element>();
-        public void Insert(Element e) { items.Add(e); }
-        public int Size { get { return items.Count; } }
-        public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
-    }
+    public class ElementSet { }
 
     public class Element
     {
@@ -85,10 +78,8 @@ namespace Autodesk.Revit.DB
         internal Guid ProjectGuid, ModelGuid;
         public bool ServerPath { get; internal set; }
         public string Region { get; internal set; }
-        public bool CloudPath { get { return ServerPath; } }
         public Guid GetProjectGUID() { return ProjectGuid; }
         public Guid GetModelGUID() { return ModelGuid; }
-        public bool Empty { get { return string.IsNullOrEmpty(Path); } }
 
         /// <summary>The file behind the path: cloud models live in the folder that REVITSTUB_CLOUD names.</summary>
         internal string LocalFile
@@ -105,7 +96,6 @@ namespace Autodesk.Revit.DB
     public static class ModelPathUtils
     {
         public const string CloudRegionUS = "US";
-        public const string CloudRegionEMEA = "EMEA";
 
         public static ModelPath ConvertUserVisiblePathToModelPath(string path) { return new ModelPath { Path = path }; }
 
@@ -126,12 +116,11 @@ namespace Autodesk.Revit.DB
     public class BasicFileInfo
     {
         public bool IsCentral { get; private set; }
-        public bool IsWorkshared { get; private set; }
 
         public static BasicFileInfo Extract(string file)
         {
             var model = ModelFile.Read(file);
-            return new BasicFileInfo { IsWorkshared = model.Flag("Workshared"), IsCentral = model.Flag("Workshared") && model.Flag("Central") };
+            return new BasicFileInfo { IsCentral = model.Flag("Workshared") && model.Flag("Central") };
         }
     }
 
@@ -179,17 +168,15 @@ namespace Autodesk.Revit.DB
         public string PathName { get; internal set; }
         public string Title { get { return System.IO.Path.GetFileNameWithoutExtension(ModelPathUtils.ConvertModelPathToUserVisiblePath(Source).Replace('\\', '/')); } }
         public bool IsWorkshared { get; internal set; }
-        public bool IsDetached { get; internal set; }
+        internal bool IsDetached;
         public bool IsLinked { get; internal set; }
         public bool IsModelInCloud { get { return Source != null && Source.ServerPath; } }
-        public bool IsValidObject { get; internal set; }
         public ProjectInfo ProjectInformation { get; private set; }
 
         internal Document(Application app, ModelPath source, bool detach)
         {
             Application = app;
             Source = source;
-            IsValidObject = true;
             Model = ModelFile.Read(source.LocalFile);
             IsWorkshared = Model.Flag("Workshared");
             IsDetached = detach && IsWorkshared;
@@ -272,7 +259,7 @@ namespace Autodesk.Revit.DB
             var messages = Model.Lines.Where(l => l.Key == "Warning" || l.Key == "Error")
                 .Select(l => new FailureMessageAccessor(l.Value, l.Key == "Warning" ? FailureSeverity.Warning : FailureSeverity.Error)).ToList();
             if (messages.Count == 0) return;
-            var accessor = new FailuresAccessor(this, messages);
+            var accessor = new FailuresAccessor(messages);
             var args = new FailuresProcessingEventArgs(accessor);
             Application.RaiseFailuresProcessing(args);
             foreach (var m in messages)
@@ -363,7 +350,6 @@ namespace Autodesk.Revit.DB
         public TransactionStatus Start() { document.OpenTransactions++; return status = TransactionStatus.Started; }
         public TransactionStatus Commit() { End(); return status = TransactionStatus.Committed; }
         public TransactionStatus RollBack() { End(); return status = TransactionStatus.RolledBack; }
-        public TransactionStatus GetStatus() { return status; }
         private void End() { if (status == TransactionStatus.Started) document.OpenTransactions--; }
         public void Dispose() { if (status == TransactionStatus.Started) RollBack(); }
     }
@@ -402,7 +388,6 @@ namespace Autodesk.Revit.DB
     public class SynchronizeWithCentralOptions
     {
         internal RelinquishOptions Relinquish;
-        public string Comment { get; set; }
         public void SetRelinquishOptions(RelinquishOptions options) { Relinquish = options; }
     }
 
@@ -499,9 +484,7 @@ namespace Autodesk.Revit.DB
     {
         private readonly List<FailureMessageAccessor> messages;
         private FailureHandlingOptions options = new FailureHandlingOptions();
-        internal FailuresAccessor(Document document, List<FailureMessageAccessor> messages) { Document = document; this.messages = messages; }
-        public Document GetDocument() { return Document; }
-        internal Document Document;
+        internal FailuresAccessor(List<FailureMessageAccessor> messages) { this.messages = messages; }
         public IList<FailureMessageAccessor> GetFailureMessages() { return messages.Where(m => !m.Deleted && !m.Resolved).ToList(); }
         public void DeleteWarning(FailureMessageAccessor message)
         {
@@ -555,7 +538,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
     public class FieldBuilder
     {
         internal FieldBuilder() { }
-        public FieldBuilder SetDocumentation(string text) { return this; }
     }
 
     public class Schema
@@ -570,7 +552,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         public static Schema Lookup(Guid guid) { Schema s; return registry.TryGetValue(guid, out s) ? s : null; }
         internal static Schema Register(Schema s) { var known = Lookup(s.GUID); if (known != null) return known; registry[s.GUID] = s; return s; }
         public Field GetField(string name) { return Fields.FirstOrDefault(f => f.FieldName == name); }
-        public IList<Field> ListFields() { return Fields.ToList(); }
     }
 
     public class SchemaBuilder
@@ -592,7 +573,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         public Entity(Schema schema) { Schema = schema; }
         internal Entity(Schema schema, Dictionary<string, string> values) { Schema = schema; Values = new Dictionary<string, string>(values); }
         public Schema Schema { get; private set; }
-        public bool IsValid() { return Schema != null; }
 
         public T Get<T>(Field field)
         {
@@ -602,7 +582,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
             return (T)Convert.ChangeType(v, typeof(T));
         }
 
-        public T Get<T>(string fieldName) { return Get<T>(Schema.GetField(fieldName)); }
 
         public void Set<T>(Field field, T value)
         {
@@ -610,7 +589,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
             Values[field.FieldName] = Convert.ToString(value);
         }
 
-        public void Set<T>(string fieldName, T value) { Set(Schema.GetField(fieldName), value); }
     }
 }
 

@@ -17,8 +17,6 @@ namespace Autodesk.Revit.ApplicationServices
     {
         private readonly List<Document> items;
         internal DocumentSet(IEnumerable<Document> docs) { items = docs.ToList(); }
-        public int Size { get { return items.Count; } }
-        public bool IsEmpty { get { return items.Count == 0; } }
         public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
     }
 
@@ -38,7 +36,6 @@ namespace Autodesk.Revit.ApplicationServices
 
         public string VersionNumber { get; private set; }
         public string VersionBuild { get { return VersionNumber == "2022" ? "22.1.40.95" : VersionNumber.Substring(2) + ".0.0.0"; } }
-        public string VersionName { get { return "Stand-in host " + VersionNumber; } }
         public string Username { get; private set; }
         public string LoginUserId { get { return Username; } }
         public DocumentSet Documents { get { return new DocumentSet(documents); } }
@@ -107,7 +104,6 @@ namespace Autodesk.Revit.ApplicationServices
         internal void Close(Document document)
         {
             documents.Remove(document);
-            document.IsValidObject = false;
             Report("Closed " + (document.PathName == "" ? document.Title : document.PathName));
         }
     }
@@ -117,10 +113,8 @@ namespace Autodesk.Revit.ApplicationServices
         internal readonly Application App;
         internal ControlledApplication(Application app) { App = app; }
         public string VersionNumber { get { return App.VersionNumber; } }
-        public string VersionBuild { get { return App.VersionBuild; } }
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened { add { App.DocumentOpened += value; } remove { App.DocumentOpened -= value; } }
         public event EventHandler<ApplicationInitializedEventArgs> ApplicationInitialized { add { App.ApplicationInitialized += value; } remove { App.ApplicationInitialized -= value; } }
-        public event EventHandler<FailuresProcessingEventArgs> FailuresProcessing { add { App.FailuresProcessing += value; } remove { App.FailuresProcessing -= value; } }
     }
 }
 
@@ -202,8 +196,6 @@ namespace Autodesk.Revit.UI
             return ExternalEventRequest.Accepted;
         }
 
-        public static bool AnyPending { get { lock (raised) return raised.Count > 0; } }
-
         /// <summary>The host's idle step: takes the handler of the event raised first, or null.</summary>
         public static IExternalEventHandler TakeNextPending()
         {
@@ -215,8 +207,6 @@ namespace Autodesk.Revit.UI
                 return next.handler;
             }
         }
-
-        public void Dispose() { lock (raised) raised.Remove(this); }
     }
 
     public class UIDocument
@@ -285,7 +275,6 @@ namespace Autodesk.Revit.UI
         public string Name { get; private set; }
         public string Text { get; set; }
         public string ToolTip { get; set; }
-        public string LongDescription { get; set; }
         // Images are kept as object so that the types load where WPF is missing.
         private object image, largeImage;
         public System.Windows.Media.ImageSource Image { get { return (System.Windows.Media.ImageSource)image; } set { image = value; } }
