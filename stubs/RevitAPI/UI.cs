@@ -269,11 +269,9 @@ namespace Autodesk.Revit.UI
         public string HelpPath { get; private set; }
     }
 
-    public abstract class RibbonItemData
+    /// <summary>What a button shows, on its data and on the button made from it.</summary>
+    public abstract class RibbonDisplay
     {
-        protected RibbonItemData(string name, string text) { Name = name; Text = text; }
-        public string Name { get; private set; }
-        public string Text { get; set; }
         public string ToolTip { get; set; }
         // Images are kept as object so that the types load where WPF is missing.
         private object image, largeImage;
@@ -281,6 +279,13 @@ namespace Autodesk.Revit.UI
         public System.Windows.Media.ImageSource LargeImage { get { return (System.Windows.Media.ImageSource)largeImage; } set { largeImage = value; } }
         internal ContextualHelp Help;
         public void SetContextualHelp(ContextualHelp help) { Help = help; }
+    }
+
+    public abstract class RibbonItemData : RibbonDisplay
+    {
+        protected RibbonItemData(string name, string text) { Name = name; Text = text; }
+        public string Name { get; private set; }
+        public string Text { get; set; }
     }
 
     public class PushButtonData : RibbonItemData
@@ -295,18 +300,11 @@ namespace Autodesk.Revit.UI
         public PulldownButtonData(string name, string text) : base(name, text) { }
     }
 
-    public abstract class RibbonItem
+    public abstract class RibbonItem : RibbonDisplay
     {
         public string Name { get; internal set; }
         public string ItemText { get; set; }
-        public string ToolTip { get; set; }
         public string LongDescription { get; set; }
-        // Images are kept as object so that the types load where WPF is missing.
-        private object image, largeImage;
-        public System.Windows.Media.ImageSource Image { get { return (System.Windows.Media.ImageSource)image; } set { image = value; } }
-        public System.Windows.Media.ImageSource LargeImage { get { return (System.Windows.Media.ImageSource)largeImage; } set { largeImage = value; } }
-        internal ContextualHelp Help;
-        public void SetContextualHelp(ContextualHelp help) { Help = help; }
         public abstract string Describe();
     }
 
