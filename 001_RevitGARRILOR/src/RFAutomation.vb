@@ -276,6 +276,9 @@ Public Class RFAutomation
             End If
         Catch ex As Exception
             FileRoutines.WriteorCreateLog(strLogFilePath, "[Revit " & uiapp.Application.VersionNumber & ": ERROR RUNNING AUTOMATION]" & vbTab & ex.Message)
+            ' The handlers must not outlive the run, as Revit may stay open after it.
+            RemoveHandler uiapp.DialogBoxShowing, AddressOf AppDialogShowingHandler
+            RemoveHandler uiapp.Application.FailuresProcessing, AddressOf Application_FailuresProcessing
         End Try
 
 
@@ -301,8 +304,8 @@ Public Class RFAutomation
             psi.UseShellExecute = True
             'Set path to txt file containing errors
             psi.FileName = strLogFilePath
-            'Open text file with errors
-            Process.Start(psi)
+            'Open text file with errors; a run that logged nothing has no file to show
+            If System.IO.File.Exists(strLogFilePath) Then Process.Start(psi)
             'Close Revit unless a task asked to leave it open
             If CloseRevitAtEnd = False Then
                 Try
@@ -570,11 +573,15 @@ Public Class RFAutomation
                             ' Fields in order are current model, linked models, RVT, remove CAD
                             ' links, subfolder on, subfolder name and NWC. Then come shared
                             ' coordinates, whole project, auto split, view list, include NWC links
-                            ' and save location. With fewer than 13 fields nothing is exported and
-                            ' nothing is logged.
-                            currentRow = MyReader.ReadFields
+                            ' and save location. With fewer than 13 fields, an empty column or a
+                            ' malformed row, nothing is exported and nothing is logged.
+                            Try
+                                currentRow = MyReader.ReadFields
+                            Catch ex As Microsoft.VisualBasic.FileIO.MalformedLineException
+                                currentRow = Nothing
+                            End Try
                             'Prevent error on read line
-                            If currentRow.Length > 12 Then
+                            If currentRow IsNot Nothing AndAlso currentRow.Length > 12 Then
                                 RFExportCurrentModel = currentRow(0)
                                 RFExportLinkedModels = currentRow(1)
                                 RFExportRevit = currentRow(2)
@@ -713,11 +720,12 @@ Public Class RFAutomation
                     ElseIf Task.Tool = "Display Clashes" Then
                         'Initiate RF Display Clashes Code
 
-                        MsgBox("Got To Display Clashes Function")
+                        ' A run with no main window has nobody to answer a message box.
+                        If RevitWndHandle.ToString <> "0" Then MsgBox("Got To Display Clashes Function")
                     ElseIf Task.Tool = "Open Project Folder" Then
                         'Initiate open folder code
                         'Open central shared folder of current doc
-                        MsgBox("Got To open folder Function")
+                        If RevitWndHandle.ToString <> "0" Then MsgBox("Got To open folder Function")
                         ' The active document is the model just opened and activated, so this acts
                         ' on the current task's model.
                         Dim UserProject As Document = uiapp.ActiveUIDocument.Document
@@ -971,10 +979,11 @@ Public Class RFAutomation
             Dim nFaSeverity As FailureSeverity = fma.GetSeverity()
 
             If nFaSeverity = FailureSeverity.Warning Then
-                ' Deleting the warning lets the transaction continue.
+                ' Deleting the warning lets the transaction continue; an error resolved earlier in
+                ' this list keeps its ProceedWithCommit.
                 fa.DeleteWarning(fma)
 
-                e.SetProcessingResult(FailureProcessingResult.Continue)
+                If e.GetProcessingResult() <> FailureProcessingResult.ProceedWithCommit Then e.SetProcessingResult(FailureProcessingResult.Continue)
             Else
                 If fma.HasResolutionOfType(FailureResolutionType.DeleteElements) Then
                     fma.SetCurrentResolutionType(FailureResolutionType.DeleteElements)

@@ -10,6 +10,8 @@ Public Class ExportTaskTests
         Run.Model("LinkB.rvt", "Data=b" & vbLf)
         Dim Backup As String = Path.Combine(Run.Home, "backup")
         Dim Lines() As String = {
+            HostRun.TaskLine("Main", Main, "RVT/NWC Export"),
+            HostRun.TaskLine("Main", Main, "RVT/NWC Export", FunctionParameters:="""1,,1"),
             HostRun.TaskLine("Main", Main, "RVT/NWC Export", FunctionParameters:="1,[ALL],1,1,1,Links,0,1,1,0,,0," & Backup),
             HostRun.TaskLine("Main", Main, "RVT/NWC Export", FunctionParameters:="1,,0,0,0,,1,0,0,1,""{3D},Coordination"",1," & Path.Combine(Run.Home, "nwc")),
             HostRun.TaskLine("Main", Main, "RVT/NWC Export", FunctionParameters:="1,,1,0,0,,0,1,1,0,,0,/proc/unwritable"),

@@ -26,7 +26,8 @@ Public Class RFAutomationRunTests
         Assert.Contains("Opened " & Run.Home & "\Tower_tester.rvt (detach: DoNotDetach, worksets: CloseAllWorksets)", Run.Output)
         Assert.Contains("Synchronized " & Run.Home & "\Tower_tester.rvt with central " & Tower, Run.Output)
         Assert.Contains("Opened Cloud://11111111-2222-3333-4444-555555555555/66666666-7777-8888-9999-000000000000.rvt", Run.Output)
-        Assert.Contains("Message box '2022Bridge': Got To Display Clashes Function", Run.Output)
+        ' The run has no main window, as under the task scheduler, so no message box waits for a click.
+        Assert.DoesNotContain("Message box '2022Bridge'", Run.Output)
         Dim Log As String = Run.Log
         Assert.Contains("[SUPPRESS DIALOG]" & vbTab & "Saved in an older version.", Log)
         Assert.Contains("[SUPPRESS ERROR]" & vbTab & "Walls overlap.", Log)
