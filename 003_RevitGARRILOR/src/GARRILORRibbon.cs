@@ -171,10 +171,9 @@ namespace Revit.GARRILOR
                     ModelessRFAutomationNotice RFAutomationNotice = new ModelessRFAutomationNotice(this,uiapp);
 
                     Rectangle screen = System.Windows.Forms.Screen.GetWorkingArea(RFAutomationNotice);
-                    // Centres the notice: with a 1920x1040 working area and a 400x200 form, the
-                    // form lands at (760, 420). This uses Right/Bottom rather than width/height
-                    // offsets, so it is only centred on a screen whose origin is 0,0.
-                    RFAutomationNotice.Location = new System.Drawing.Point(screen.Right / 2 - RFAutomationNotice.Size.Width / 2, screen.Bottom / 2 - RFAutomationNotice.Size.Height / 2);
+                    // Centres the notice in the working area: with a 1920x1040 working area at the
+                    // origin and a 400x200 form, the form lands at (760, 420).
+                    RFAutomationNotice.Location = new System.Drawing.Point(screen.Left + screen.Width / 2 - RFAutomationNotice.Size.Width / 2, screen.Top + screen.Height / 2 - RFAutomationNotice.Size.Height / 2);
                     RFAutomationNotice.Show();
                 }
 
@@ -221,11 +220,10 @@ namespace Revit.GARRILOR
         {
             var app = obj as Autodesk.Revit.ApplicationServices.Application;
             UIApplication uiapp = new UIApplication(app);
-            // This assumes the opened document is the active UI document. A document opened
-            // without a UI view would make uidoc or its Document differ from, or be null for, the
-            // opened one.
+            // The opened document comes with the event: it need not be the active UI document,
+            // and a document opened without a UI view has none.
             UIDocument uidoc = uiapp.ActiveUIDocument;
-            Document document = uidoc.Document;
+            Document document = args.Document;
 
             try
             {
@@ -703,16 +701,16 @@ namespace Revit.GARRILOR
                     return Autodesk.Revit.UI.Result.Succeeded;
                 }
 
-                if (WebParameterTransformer.CompareTo(ParameterTransformer) > 0)
+                if (CompareVersions(WebParameterTransformer, ParameterTransformer) > 0)
                 { Array.Resize(ref FilesToUpdate, ButtonWithUpdate + 1); FilesToUpdate[ButtonWithUpdate] = VersionYear +"ParameterXfmr.dll"; ButtonWithUpdate += 1; }
-                if (WebAddIns.CompareTo(AddIns) > 0)
+                if (CompareVersions(WebAddIns, AddIns) > 0)
                 { Array.Resize(ref FilesToUpdate, ButtonWithUpdate + 1); FilesToUpdate[ButtonWithUpdate] = VersionYear +"AddIns.dll"; ButtonWithUpdate += 1; }
-                if (WebBridge.CompareTo(Bridge) > 0)
+                if (CompareVersions(WebBridge, Bridge) > 0)
                 { Array.Resize(ref FilesToUpdate, ButtonWithUpdate + 1); FilesToUpdate[ButtonWithUpdate] = VersionYear + "Bridge.dll"; ButtonWithUpdate += 1; }
-                if (WebFormGraph.CompareTo(FormGraph) > 0)
+                if (CompareVersions(WebFormGraph, FormGraph) > 0)
                 { Array.Resize(ref FilesToUpdate, ButtonWithUpdate + 1); FilesToUpdate[ButtonWithUpdate] = VersionYear + "FormGraph.dll"; ButtonWithUpdate += 1; }
                 bool RibbonUpdateAvailable = false;
-                if (WebRibbon.CompareTo(Ribbon) > 0)
+                if (CompareVersions(WebRibbon, Ribbon) > 0)
                 {
                     Array.Resize(ref FilesToUpdate, ButtonWithUpdate + 1); FilesToUpdate[ButtonWithUpdate] = VersionYear + "Ribbon.dll"; ButtonWithUpdate += 1;
 
@@ -801,6 +799,7 @@ namespace Revit.GARRILOR
                             }
                             else
                             {
+                                MessageBox.Show("Error loading updater: " + ex.Message, "BradeRia Update");
                             }
                         }
                     }
@@ -829,6 +828,16 @@ namespace Revit.GARRILOR
 
 
 
+
+        // Dotted versions compare by their numbers, so 1.0.10 is newer than 1.0.9; any other text
+        // compares as text.
+        private static int CompareVersions(string web, string local)
+        {
+            Version webVersion, localVersion;
+            if (Version.TryParse(web, out webVersion) && Version.TryParse(local, out localVersion))
+                return webVersion.CompareTo(localVersion);
+            return web.CompareTo(local);
+        }
 
         private void CreateGARRILORRibbon(UIControlledApplication application)
         {
@@ -1645,15 +1654,20 @@ namespace Revit.GARRILOR
         }
 
 
+        [DllImport("gdi32.dll")]
+        private static extern bool DeleteObject(IntPtr hObject);
+
         private BitmapSource LoadBitmap(Bitmap source)
         {
             BitmapSource ret;
 
-            // GetHbitmap allocates a GDI handle that is never released here, so each call adds one
-            // handle for the life of the process.
-            ret = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(source.GetHbitmap(), IntPtr.Zero,
+            // GetHbitmap allocates a GDI handle; the BitmapSource holds its own copy, so the handle
+            // is released here.
+            IntPtr hBitmap = source.GetHbitmap();
+            ret = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero,
                                                                         System.Windows.Int32Rect.Empty,
                                                                 BitmapSizeOptions.FromEmptyOptions());
+            DeleteObject(hBitmap);
             return ret;
         }
 
@@ -1847,9 +1861,13 @@ namespace Revit.GARRILOR
                 checkIfOnGarnetraNet = "C:\\Revit\\Common\\FilePaths.ini";
                 if (File.Exists(checkIfOnGarnetraNet))
                 {
-                    // When the network ini is unreachable but the company path file exists
-                    // locally, the embedded ini is written to the network path.
-                    File.WriteAllText(BradeRiaIniPath, Properties.Resources.BradeRia);
+                    // When the network ini is missing but the company path file exists locally, the
+                    // embedded ini is written to the network path; an unreachable share is ignored.
+                    try
+                    {
+                        File.WriteAllText(BradeRiaIniPath, Properties.Resources.BradeRia);
+                    }
+                    catch { }
                 }
 
             }

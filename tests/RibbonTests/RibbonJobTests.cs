@@ -80,11 +80,14 @@ namespace RibbonTests
             host.UiApp.OpenAndActivateDocument(host.Model("Second.rvt", "Data=2\n"));
             var detached = new OpenOptions { DetachFromCentralOption = DetachFromCentralOption.DetachAndPreserveWorksets };
             host.UiApp.OpenAndActivateDocument(ModelPathUtils.ConvertUserVisiblePathToModelPath(host.Model("Shared.rvt", "Workshared=1\nCentral=1\n")), detached, false);
+            // Opened without a view, as a link is: the opened document is logged, not the active one.
+            host.App.OpenDocumentFile(host.Model("Link.rvt", "Data=3\n"));
 
             var history = Path.Combine(TestHost.Files, "RFAutomation", "ModelOpenHistory.txt");
             Assert.Equal(new byte[] { 0xFF, 0xFE }, File.ReadAllBytes(history).Take(2));
             var lines = File.ReadAllLines(history, Encoding.Unicode);
-            Assert.Equal(2, lines.Length);
+            Assert.Equal(3, lines.Length);
+            Assert.Equal("Link.rvt", lines[2].Split('\t')[1]);
             var columns = lines[0].Split('\t');
             Assert.Equal(11, columns.Length);
             Assert.Equal(new[] { "First.rvt", first, "2022" }, columns.Skip(1).Take(3));
@@ -186,6 +189,20 @@ namespace RibbonTests
                 Assert.Single(answers.Shown);
             }
             Assert.Equal(BuiltUpdater, File.ReadAllBytes(Updater));
+        }
+
+        [Fact]
+        public void VersionsCompareByTheirNumbers()
+        {
+            var host = new TestHost();
+            Directory.CreateDirectory(Path.Combine(TestHost.Files, "Updates"));
+            File.WriteAllText(Path.Combine(TestHost.Files, "Updates", "Updates2022.ini"), NewerWeb.Replace("1.0.2", "1.0.9"));
+            FakeWeb.Serve(NewerWeb.Replace("1.0.2", "1.0.10"));
+            using (var answers = new MessageBoxAnswers("No", "No"))
+            {
+                host.Ribbon.OnShutdown(host.Controlled);
+                Assert.Equal(2, answers.Shown.Count);
+            }
         }
 
         [Fact]
