@@ -29,6 +29,17 @@ Public Module UpdateIniRoutines
     End Sub
 
     ''' <summary>
+    ''' True when the web version is newer. Dotted versions compare by their numbers, so 1.0.10
+    ''' is newer than 1.0.9; any other text compares as text.
+    ''' </summary>
+    Public Function IsNewerVersion(ByVal WebVersion As String, ByVal CurrentVersion As String) As Boolean
+        Dim Web As Version = Nothing
+        Dim Current As Version = Nothing
+        If Version.TryParse(WebVersion, Web) AndAlso Version.TryParse(CurrentVersion, Current) Then Return Web > Current
+        Return WebVersion > CurrentVersion
+    End Function
+
+    ''' <summary>
     ''' Creates Documents\BradeRia Files\Updates\Updates&lt;year&gt;.ini with the five libraries
     ''' of this updater's year at 1.0.0. The year leads the program's name, as in 2022DaltaZa.
     ''' </summary>

@@ -184,7 +184,9 @@ Public Class MainWindow
             MyFileDownload = New WebFileDownloader
             MyFileDownload.DownloadFile("https://www.revittools.example/updates/WebUpdates" & VersionYear & ".ini", DownloadedUpdatesIni)
         Catch ex As Exception
-            MsgBox("Error retrieving updates: " + ex.Message, , "Unable To Connect To Web Updates")
+            If QuietInstall = False Then
+                MsgBox("Error retrieving updates: " + ex.Message, , "Unable To Connect To Web Updates")
+            End If
         End Try
 
         If (File.Exists(DownloadedUpdatesIni)) Then
@@ -210,31 +212,31 @@ StartUpdate:
         ReDim Preserve myArray(0)
         Dim j As Integer = 0
 
-        If WebVersion_ParameterXfmr > CurrentVersion_ParameterXfmr Or PerformForceUpdate = True Or UseAlternateMethod = True Then
+        If IsNewerVersion(WebVersion_ParameterXfmr, CurrentVersion_ParameterXfmr) Or PerformForceUpdate = True Or UseAlternateMethod = True Then
             ReDim Preserve myArray(j)
             myArray(j) = VersionYear & "ParameterXfmr.dll"
             j = j + 1
         End If
 
-        If WebVersion_AddIns > CurrentVersion_AddIns Or PerformForceUpdate = True Or UseAlternateMethod = True Then
+        If IsNewerVersion(WebVersion_AddIns, CurrentVersion_AddIns) Or PerformForceUpdate = True Or UseAlternateMethod = True Then
             ReDim Preserve myArray(j)
             myArray(j) = VersionYear & "AddIns.dll"
             j = j + 1
         End If
 
-        If WebVersion_Bridge > CurrentVersion_Bridge Or PerformForceUpdate = True Or UseAlternateMethod = True Then
+        If IsNewerVersion(WebVersion_Bridge, CurrentVersion_Bridge) Or PerformForceUpdate = True Or UseAlternateMethod = True Then
             ReDim Preserve myArray(j)
             myArray(j) = VersionYear & "Bridge.dll"
             j = j + 1
         End If
 
-        If WebVersion_FormGraph > CurrentVersion_FormGraph Or PerformForceUpdate = True Or UseAlternateMethod = True Then
+        If IsNewerVersion(WebVersion_FormGraph, CurrentVersion_FormGraph) Or PerformForceUpdate = True Or UseAlternateMethod = True Then
             ReDim Preserve myArray(j)
             myArray(j) = VersionYear & "FormGraph.dll"
             j = j + 1
         End If
 
-        If WebVersion_Ribbon > CurrentVersion_Ribbon Or PerformForceUpdate = True Then
+        If IsNewerVersion(WebVersion_Ribbon, CurrentVersion_Ribbon) Or PerformForceUpdate = True Then
             ReDim Preserve myArray(j)
             myArray(j) = VersionYear & "Ribbon.dll"
             j = j + 1
@@ -325,6 +327,8 @@ StartUpdate:
 
                     If MyFileDownload.DownloadFileWithProgress("https://www.revittools.example/updates/" & myFile, UpdateDownloadFolder & myFile) Then
                         UpdatedFiles.Add(myFile)
+                    Else
+                        UpdateError = True
                     End If
 
                     myCount = myCount + 1
@@ -447,6 +451,7 @@ NextRecord:
                 If QuietInstall = False Then
                     MsgBox("Error: " & ex.Message)
                 End If
+                UpdateError = True
             End Try
         End If
 
@@ -521,7 +526,7 @@ YesConnection:
     Private Sub ForceUpdateButton_Click(sender As Object, e As RoutedEventArgs) Handles ForceUpdateButton.Click
 
         PerformForceUpdate = True
-        BackgroundWorker.RunWorkerAsync()
+        If Not BackgroundWorker.IsBusy Then BackgroundWorker.RunWorkerAsync()
 
 
     End Sub

@@ -176,7 +176,7 @@ Public Class MainWindow
             MyFileDownload.DownloadFile("https://www.zenvarexprojects.example/updates/WebUpdates" & VersionYear & ".ini", WebUpdateIni)
 
         Catch ex As Exception
-            MsgBox("Error retrieving updates: " & ex.Message, vbOKOnly, "Unable To Connect To Web Updates")
+            If Not QuietInstall Then MsgBox("Error retrieving updates: " & ex.Message, vbOKOnly, "Unable To Connect To Web Updates")
         End Try
 
         If IO.File.Exists(WebUpdateIni) Then
@@ -200,34 +200,34 @@ StartDownloadAgain:
 
         Dim UpdateList(0) As String
         Dim Count As Integer = 0
-        If WebVersion_ParameterXfmr > CurrentVersion_ParameterXfmr Or PerformForceUpdate Or InstallOffline Then
+        If IsNewerVersion(WebVersion_ParameterXfmr, CurrentVersion_ParameterXfmr) Or PerformForceUpdate Or InstallOffline Then
             ReDim Preserve UpdateList(Count)
             UpdateList(Count) = VersionYear & "ParameterXfmr.dll"
             Count += 1
         End If
 
-        If WebVersion_AddIns > CurrentVersion_AddIns Or PerformForceUpdate Or InstallOffline Then
+        If IsNewerVersion(WebVersion_AddIns, CurrentVersion_AddIns) Or PerformForceUpdate Or InstallOffline Then
             ReDim Preserve UpdateList(Count)
             UpdateList(Count) = VersionYear & "AddIns.dll"
             Count += 1
         End If
 
 
-        If WebVersion_Bridge > CurrentVersion_Bridge Or PerformForceUpdate Or InstallOffline Then
+        If IsNewerVersion(WebVersion_Bridge, CurrentVersion_Bridge) Or PerformForceUpdate Or InstallOffline Then
             ReDim Preserve UpdateList(Count)
             UpdateList(Count) = VersionYear & "Bridge.dll"
             Count += 1
         End If
 
 
-        If WebVersion_FormGraph > CurrentVersion_FormGraph Or PerformForceUpdate Or InstallOffline Then
+        If IsNewerVersion(WebVersion_FormGraph, CurrentVersion_FormGraph) Or PerformForceUpdate Or InstallOffline Then
             ReDim Preserve UpdateList(Count)
             UpdateList(Count) = VersionYear & "FormGraph.dll"
             Count += 1
         End If
 
 
-        If WebVersion_Ribbon > CurrentVersion_Ribbon Or PerformForceUpdate Then
+        If IsNewerVersion(WebVersion_Ribbon, CurrentVersion_Ribbon) Or PerformForceUpdate Then
             ReDim Preserve UpdateList(Count)
             UpdateList(Count) = VersionYear & "Ribbon.dll"
             Count += 1
@@ -330,6 +330,8 @@ StartDownloadAgain:
                 Dispatcher.BeginInvoke(New UpdateUIDelegate(AddressOf UpdateUI))
                 If MyFileDownload.DownloadFileWithProgress("https://www.zenvarexprojects.example/updates/" & MyUpdate, DocsFolder & "\BradeRia Files\Updates\" & MyUpdate) Then
                     DownloadList.Add(MyUpdate)
+                Else
+                    ErrorOccured = True
                 End If
                 DownloadCount += 1
             Next
@@ -476,6 +478,7 @@ RetryUpdate:
 
         Catch ex As Exception
             If Not QuietInstall Then MsgBox("Error: " & ex.Message)
+            ErrorOccured = True
         End Try
 
         If ErrorOccured Then
@@ -560,7 +563,7 @@ CheckQuietInstall:
     Private Sub ForceUpdateButton_Click(sender As Object, e As Windows.RoutedEventArgs) Handles ForceUpdateButton.Click
 
         PerformForceUpdate = True
-        BackgroundWorker.RunWorkerAsync()
+        If Not BackgroundWorker.IsBusy Then BackgroundWorker.RunWorkerAsync()
 
     End Sub
 

@@ -175,7 +175,9 @@ Class MainWindow
             MyFileDownload = New DaltaZa.WebFileDownloader
             MyFileDownload.DownloadFile("https://www.revit-tools.example/updates/WebUpdates" & VersionYear & ".ini", myWebIniLocation)
         Catch ex As Exception
-            MsgBox("Error retrieving updates: " & ex.Message, , "Unable To Connect To Web Updates")
+            If Not QuietInstall Then
+                MsgBox("Error retrieving updates: " & ex.Message, , "Unable To Connect To Web Updates")
+            End If
         End Try
 
         If System.IO.File.Exists(myWebIniLocation) Then
@@ -201,31 +203,31 @@ tryAgain:
         Dim myFilePointer As Integer
         myFilePointer = 0
 
-        If WebVersion_ParameterXfmr > CurrentVersion_ParameterXfmr Or PerformForceUpdate = True Or TryAsAdmin = True Then
+        If IsNewerVersion(WebVersion_ParameterXfmr, CurrentVersion_ParameterXfmr) Or PerformForceUpdate = True Or TryAsAdmin = True Then
             'Redim array to hold files
             ReDim Preserve myFiles(myFilePointer)
             myFiles(myFilePointer) = VersionYear & "ParameterXfmr.dll"
             myFilePointer += 1
         End If
-        If WebVersion_AddIns > CurrentVersion_AddIns Or PerformForceUpdate = True Or TryAsAdmin = True Then
+        If IsNewerVersion(WebVersion_AddIns, CurrentVersion_AddIns) Or PerformForceUpdate = True Or TryAsAdmin = True Then
             'Redim array to hold files
             ReDim Preserve myFiles(myFilePointer)
             myFiles(myFilePointer) = VersionYear & "AddIns.dll"
             myFilePointer += 1
         End If
-        If WebVersion_Bridge > CurrentVersion_Bridge Or PerformForceUpdate = True Or TryAsAdmin = True Then
+        If IsNewerVersion(WebVersion_Bridge, CurrentVersion_Bridge) Or PerformForceUpdate = True Or TryAsAdmin = True Then
             'Redim array to hold files
             ReDim Preserve myFiles(myFilePointer)
             myFiles(myFilePointer) = VersionYear & "Bridge.dll"
             myFilePointer += 1
         End If
-        If WebVersion_FormGraph > CurrentVersion_FormGraph Or PerformForceUpdate = True Or TryAsAdmin = True Then
+        If IsNewerVersion(WebVersion_FormGraph, CurrentVersion_FormGraph) Or PerformForceUpdate = True Or TryAsAdmin = True Then
             'Redim array to hold files
             ReDim Preserve myFiles(myFilePointer)
             myFiles(myFilePointer) = VersionYear & "FormGraph.dll"
             myFilePointer += 1
         End If
-        If WebVersion_Ribbon > CurrentVersion_Ribbon Or PerformForceUpdate = True Then
+        If IsNewerVersion(WebVersion_Ribbon, CurrentVersion_Ribbon) Or PerformForceUpdate = True Then
             'Redim array to hold files
             ReDim Preserve myFiles(myFilePointer)
             myFiles(myFilePointer) = VersionYear & "Ribbon.dll"
@@ -325,6 +327,8 @@ tryAgain:
 
                     If MyFileDownload.DownloadFileWithProgress("https://www.revit-tools.example/updates/" & myFile, myDownloadDirectory & myFile) = True Then
                         SuccessfullyDownloadedFiles.Add(myFile)
+                    Else
+                        AlreadyFailedError = True
                     End If
                     FileCounter += 1
                 Next
@@ -469,6 +473,7 @@ FailedAttempt:
                 If Not QuietInstall Then
                     MsgBox("Error: " & ex.Message)
                 End If
+                AlreadyFailedError = True
             End Try
         End If
 
@@ -541,7 +546,7 @@ Done:
 
     Private Sub ForceUpdateButton_Click(sender As Object, e As Windows.RoutedEventArgs) Handles ForceUpdateButton.Click
         PerformForceUpdate = True
-        BackgroundWorker.RunWorkerAsync()
+        If Not BackgroundWorker.IsBusy Then BackgroundWorker.RunWorkerAsync()
     End Sub
 
     Private Sub ProxyLabel_MouseDown(sender As Object, e As Input.MouseButtonEventArgs) Handles ProxyLabel.MouseDown
