@@ -440,7 +440,6 @@ namespace Revit.GARRILOR
                     }
                     catch (Exception)
                     {
-                        string returndate = "Unknown";
                     }
 
                 }
@@ -579,7 +578,7 @@ namespace Revit.GARRILOR
         public Autodesk.Revit.UI.Result OnShutdown(UIControlledApplication application)
         {
 
-            int ButtonWithUpdate = 0;
+            int FilesToUpdateCount = 0;
 
             // Users on this domain use the network-based updater, while everyone else goes through
             // the local and web ini comparison.
@@ -702,23 +701,23 @@ namespace Revit.GARRILOR
                 }
 
                 if (CompareVersions(WebParameterTransformer, ParameterTransformer) > 0)
-                { Array.Resize(ref FilesToUpdate, ButtonWithUpdate + 1); FilesToUpdate[ButtonWithUpdate] = VersionYear +"ParameterXfmr.dll"; ButtonWithUpdate += 1; }
+                { Array.Resize(ref FilesToUpdate, FilesToUpdateCount + 1); FilesToUpdate[FilesToUpdateCount] = VersionYear +"ParameterXfmr.dll"; FilesToUpdateCount += 1; }
                 if (CompareVersions(WebAddIns, AddIns) > 0)
-                { Array.Resize(ref FilesToUpdate, ButtonWithUpdate + 1); FilesToUpdate[ButtonWithUpdate] = VersionYear +"AddIns.dll"; ButtonWithUpdate += 1; }
+                { Array.Resize(ref FilesToUpdate, FilesToUpdateCount + 1); FilesToUpdate[FilesToUpdateCount] = VersionYear +"AddIns.dll"; FilesToUpdateCount += 1; }
                 if (CompareVersions(WebBridge, Bridge) > 0)
-                { Array.Resize(ref FilesToUpdate, ButtonWithUpdate + 1); FilesToUpdate[ButtonWithUpdate] = VersionYear + "Bridge.dll"; ButtonWithUpdate += 1; }
+                { Array.Resize(ref FilesToUpdate, FilesToUpdateCount + 1); FilesToUpdate[FilesToUpdateCount] = VersionYear + "Bridge.dll"; FilesToUpdateCount += 1; }
                 if (CompareVersions(WebFormGraph, FormGraph) > 0)
-                { Array.Resize(ref FilesToUpdate, ButtonWithUpdate + 1); FilesToUpdate[ButtonWithUpdate] = VersionYear + "FormGraph.dll"; ButtonWithUpdate += 1; }
+                { Array.Resize(ref FilesToUpdate, FilesToUpdateCount + 1); FilesToUpdate[FilesToUpdateCount] = VersionYear + "FormGraph.dll"; FilesToUpdateCount += 1; }
                 bool RibbonUpdateAvailable = false;
                 if (CompareVersions(WebRibbon, Ribbon) > 0)
                 {
-                    Array.Resize(ref FilesToUpdate, ButtonWithUpdate + 1); FilesToUpdate[ButtonWithUpdate] = VersionYear + "Ribbon.dll"; ButtonWithUpdate += 1;
+                    Array.Resize(ref FilesToUpdate, FilesToUpdateCount + 1); FilesToUpdate[FilesToUpdateCount] = VersionYear + "Ribbon.dll"; FilesToUpdateCount += 1;
 
                     RibbonUpdateAvailable = true;
                 }
 
 
-                if (ButtonWithUpdate == 0)
+                if (FilesToUpdateCount == 0)
                 {
                 }
                 else
@@ -762,7 +761,6 @@ namespace Revit.GARRILOR
                                 }
                             }
 
-                            string RibbonPath = typeof(GARRILORRibbon).Assembly.Location.Replace(VersionYear + "Ribbon.dll", VersionYear + "Ribbon.dll");
                            
                             bool devenvRunning = false;
 
@@ -843,7 +841,7 @@ namespace Revit.GARRILOR
         {
             // The help URL is derived by swapping the ribbon assembly file name for the help page,
             // so it relies on this assembly being named "<year>Ribbon.dll".
-            string AssemblyPath = typeof(GARRILORRibbon).Assembly.Location.Replace(VersionYear + "Ribbon.dll", "Help/ZenvarexToolsForRevit" + VersionYear +  "Help.htm"); ;
+            string AssemblyPath = typeof(GARRILORRibbon).Assembly.Location.Replace(VersionYear + "Ribbon.dll", "Help/ZenvarexToolsForRevit" + VersionYear +  "Help.htm");
 
             ContextualHelp MainHelp = new ContextualHelp(ContextualHelpType.Url, AssemblyPath);
 
@@ -858,12 +856,12 @@ namespace Revit.GARRILOR
 
                 forGarnetra = false;
                 contextualHelp = true;
-                string LocalAppDataPath = null;
+                string myDocsPath = null;
 
-                LocalAppDataPath = Environment.GetFolderPath(System.Environment.SpecialFolder.Personal);
+                myDocsPath = Environment.GetFolderPath(System.Environment.SpecialFolder.Personal);
 
                 string BradeRiaFilesFolder = null;
-                BradeRiaFilesFolder = LocalAppDataPath + "\\BradeRia Files\\";
+                BradeRiaFilesFolder = myDocsPath + "\\BradeRia Files\\";
                 try
                 {
                     Directory.CreateDirectory(BradeRiaFilesFolder);
@@ -948,9 +946,9 @@ namespace Revit.GARRILOR
                 if (ReadValueFromIni("ShowButton_ZoomSelection", SettingsFilePath).ToLower() == "false")
                 { showZoomToSel = false; }
 
-                bool showOutsideCADLinkory = true;
+                bool showCADLinkTools = true;
                 if (ReadValueFromIni("ShowButton_OpenCADLink", SettingsFilePath).ToLower() == "false")
-                { showOutsideCADLinkory = false; }
+                { showCADLinkTools = false; }
 
                 bool showCircTools = true;
                 if (ReadValueFromIni("ShowButton_Circuiting", SettingsFilePath).ToLower() == "false")
@@ -989,10 +987,10 @@ namespace Revit.GARRILOR
                 {
                     RibbonTab = TabName;
 
-                    LocalAppDataPath = Environment.GetFolderPath(System.Environment.SpecialFolder.Personal);
+                    myDocsPath = Environment.GetFolderPath(System.Environment.SpecialFolder.Personal);
 
                     string AltMainRevitToolPath = null;
-                    AltMainRevitToolPath = LocalAppDataPath + "\\BradeRia Files\\Updates\\" + VersionYear + "UpdatedLibraries\\" + VersionYear + "Bridge.dll";
+                    AltMainRevitToolPath = myDocsPath + "\\BradeRia Files\\Updates\\" + VersionYear + "UpdatedLibraries\\" + VersionYear + "Bridge.dll";
 
                     // A Bridge.dll in the user's updated-libraries folder takes precedence over
                     // one under C:\BradeRia, and both take precedence over the copy next to this
@@ -1023,7 +1021,7 @@ namespace Revit.GARRILOR
                 // The Shared Tools panel is created only if at least one of its buttons is
                 // enabled. Every flag used under it must be listed here, or AddItem below runs on
                 // a null panel.
-                if (showRaytrace || showZoomToSel || showOutsideCADLinkory || showExportRvtTool || showProjectFolder || showDraftXL || showParameterLinker || showParameterScheduler || show3DSections || showParamXfmr || showElementTag
+                if (showRaytrace || showZoomToSel || showCADLinkTools || showExportRvtTool || showProjectFolder || showDraftXL || showParameterLinker || showParameterScheduler || show3DSections || showParamXfmr || showElementTag
                     || showProjectSetup || showQuickClash || showRFAutomation || showCSTool)
                 { SharedToolPane = application.CreateRibbonPanel(RibbonTab, SharedToolPaneName); }
 
@@ -1298,7 +1296,7 @@ namespace Revit.GARRILOR
                 }
 
                 //Stacking of external tools and raytrace
-                if (showRaytrace || showZoomToSel || showOutsideCADLinkory)
+                if (showRaytrace || showZoomToSel || showCADLinkTools)
                 {
                     var Raytrace = new Autodesk.Revit.UI.PulldownButtonData("RayCastTools", "Ray Cast Tools");
                     Raytrace.ToolTip = "Cast vector rays to find closest geometry for moving or hosting.";
@@ -1333,14 +1331,14 @@ namespace Revit.GARRILOR
                     // The branches cover each combination of the three flags, because
                     // AddStackedItems needs two or three items and a lone button must go through
                     // AddItem instead. The returned list order matches the argument order.
-                    if (showRaytrace && showZoomToSel && showOutsideCADLinkory)
+                    if (showRaytrace && showZoomToSel && showCADLinkTools)
                     {
                         IList<RibbonItem> SharedButtons = SharedToolPane.AddStackedItems(Raytrace, ShowSel, CADLinkLiasion);
                         RaytraceButton = SharedButtons[0] as PulldownButton;
                         PushButton ShowSelButton = SharedButtons[1] as PushButton;
                         CADLinkLiasionButton = SharedButtons[2] as PulldownButton;
                     }
-                    else if (showRaytrace && showZoomToSel == true && showOutsideCADLinkory == false)
+                    else if (showRaytrace && showZoomToSel == true && showCADLinkTools == false)
                     {
                         IList<RibbonItem> SharedButtons = SharedToolPane.AddStackedItems(Raytrace, ShowSel);
                         RaytraceButton = SharedButtons[0] as PulldownButton;
@@ -1348,32 +1346,32 @@ namespace Revit.GARRILOR
 
                     }
 
-                    else if (showRaytrace && showZoomToSel == false && showOutsideCADLinkory == false)
+                    else if (showRaytrace && showZoomToSel == false && showCADLinkTools == false)
                     {
                         RaytraceButton = SharedToolPane.AddItem(Raytrace) as PulldownButton;
                     }
 
-                    else if (showRaytrace && showZoomToSel == false && showOutsideCADLinkory)
+                    else if (showRaytrace && showZoomToSel == false && showCADLinkTools)
                     {
                         IList<RibbonItem> SharedButtons = SharedToolPane.AddStackedItems(Raytrace, CADLinkLiasion);
                         RaytraceButton = SharedButtons[0] as PulldownButton;
                         CADLinkLiasionButton = SharedButtons[1] as PulldownButton;
                     }
 
-                    else if (showRaytrace == false && showZoomToSel && showOutsideCADLinkory)
+                    else if (showRaytrace == false && showZoomToSel && showCADLinkTools)
                     {
                         IList<RibbonItem> SharedButtons = SharedToolPane.AddStackedItems(ShowSel, CADLinkLiasion);
                         PushButton ShowSelButton = SharedButtons[0] as PushButton;
                         CADLinkLiasionButton = SharedButtons[1] as PulldownButton;
                     }
 
-                    else if (showRaytrace == false && showZoomToSel == true && showOutsideCADLinkory == false)
+                    else if (showRaytrace == false && showZoomToSel == true && showCADLinkTools == false)
                     {
                         PushButton RaytraceButton2 = SharedToolPane.AddItem(ShowSel) as PushButton;
 
                     }
 
-                    else if (showRaytrace == false && showZoomToSel == false && showOutsideCADLinkory)
+                    else if (showRaytrace == false && showZoomToSel == false && showCADLinkTools)
                     {
                         CADLinkLiasionButton = SharedToolPane.AddItem(CADLinkLiasion) as PulldownButton;
 
@@ -1383,10 +1381,10 @@ namespace Revit.GARRILOR
                     {
                     }
 
-                    // CADLinkLiasionButton is set only in the branches where showOutsideCADLinkory
+                    // CADLinkLiasionButton is set only in the branches where showCADLinkTools
                     // is true, so this dereference relies on the branch table above staying in
                     // step with this flag.
-                    if (showOutsideCADLinkory)
+                    if (showCADLinkTools)
                     {
                         PushButton OpenCADLink = CADLinkLiasionButton.AddPushButton(new PushButtonData("OpenCADLink", "Open CAD Link", (MainRevitToolPath), "Revit.GARRILOR.UpdateOpenSelectedLink"));
                         OpenCADLink.ToolTip = "Open selected linked CAD file for editing.";
@@ -1396,13 +1394,13 @@ namespace Revit.GARRILOR
                         {
                             OpenCADLink.SetContextualHelp(MainHelp);
                         }
-                        PushButton OpenCADLinkory = CADLinkLiasionButton.AddPushButton(new PushButtonData("ReloadCADLink", "Reload CAD Link", (MainRevitToolPath), "Revit.GARRILOR.UpdateReloadCADLink"));
-                        OpenCADLinkory.ToolTip = "Reload selected CAD link.";
-                        OpenCADLinkory.LargeImage = LoadBitmap(Properties.Resources.LinkCAD32);
-                        OpenCADLinkory.Image = LoadBitmap(Properties.Resources.LinkCAD16);
+                        PushButton ReloadCADLink = CADLinkLiasionButton.AddPushButton(new PushButtonData("ReloadCADLink", "Reload CAD Link", (MainRevitToolPath), "Revit.GARRILOR.UpdateReloadCADLink"));
+                        ReloadCADLink.ToolTip = "Reload selected CAD link.";
+                        ReloadCADLink.LargeImage = LoadBitmap(Properties.Resources.LinkCAD32);
+                        ReloadCADLink.Image = LoadBitmap(Properties.Resources.LinkCAD16);
                         if (contextualHelp)
                         {
-                            OpenCADLinkory.SetContextualHelp(MainHelp);
+                            ReloadCADLink.SetContextualHelp(MainHelp);
                         }
                     }
 
@@ -1448,7 +1446,7 @@ namespace Revit.GARRILOR
 
                     }
                 }
-                //End stacking of exernail tools and raytrace
+                //End stacking of external tools and raytrace
 
                 string MEPToolPane = "MEP Tools";
 
@@ -1677,15 +1675,15 @@ namespace Revit.GARRILOR
 
         public void CheckRibbonUpdates()
         {
+            DateTime LocalDateAndTime = new DateTime();
             DateTime NetworkDateAndTime = new DateTime();
-            DateTime PdataDateAndTime = new DateTime();
 
-            string TestValuepath = null;
+            string NetworkFilePath = null;
             string Localpath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) + "\\Autodesk\\Revit\\Addins\\2022\\ZenvarexToolsForRevit2022.bundle\\";
-            string LocalRibbonDLL = null;
-            LocalRibbonDLL = Localpath + "Contents\\UpdateUI2022.exe";
-            string OriginalRibbonDLL = null;
-            OriginalRibbonDLL = "";
+            string LocalUpdaterPath = null;
+            LocalUpdaterPath = Localpath + "Contents\\UpdateUI2022.exe";
+            string LocalLibraryPath = null;
+            LocalLibraryPath = "";
             string BradeRiaIniPath = null;
 
 
@@ -1718,7 +1716,7 @@ namespace Revit.GARRILOR
                 FileStream fs = new FileStream(BradeRiaIniPath, FileMode.Open, FileAccess.Read);
                 StreamReader Reader = new StreamReader(fs);
                 String InputLine;
-                string datatoconvert = "";
+                string NetworkAddinsPath = "";
 
                 while ((InputLine = Reader.ReadLine()) != null)
                 {
@@ -1733,8 +1731,8 @@ namespace Revit.GARRILOR
                         // 24 is the length of "[2022AddinsNetworkPath]=", so the substring is the
                         // value after the marker. The last matching line in the file wins because
                         // the loop keeps reading after a hit.
-                        datatoconvert = InputLine.Substring(24);
-                        TestValuepath = datatoconvert + "UpdateUI2022.exe";
+                        NetworkAddinsPath = InputLine.Substring(24);
+                        NetworkFilePath = NetworkAddinsPath + "UpdateUI2022.exe";
                     }
 
                 }
@@ -1745,19 +1743,19 @@ namespace Revit.GARRILOR
 
 
 
-                if (System.IO.File.Exists(LocalRibbonDLL) == true && System.IO.File.Exists(TestValuepath) == true)
+                if (System.IO.File.Exists(LocalUpdaterPath) == true && System.IO.File.Exists(NetworkFilePath) == true)
                 {
 
                     //Check if local file is older than remote file
 
-                    NetworkDateAndTime = File.GetLastWriteTime(LocalRibbonDLL);
-                    PdataDateAndTime = File.GetLastWriteTime(TestValuepath);
-                    switch (DateTime.Compare(NetworkDateAndTime, PdataDateAndTime))
+                    LocalDateAndTime = File.GetLastWriteTime(LocalUpdaterPath);
+                    NetworkDateAndTime = File.GetLastWriteTime(NetworkFilePath);
+                    switch (DateTime.Compare(LocalDateAndTime, NetworkDateAndTime))
                     {
 
                         case -1:
                             {
-                                File.Copy(TestValuepath, LocalRibbonDLL, true);
+                                File.Copy(NetworkFilePath, LocalUpdaterPath, true);
                                 break;
                             }
                         case 0:
@@ -1772,14 +1770,14 @@ namespace Revit.GARRILOR
                 }
                 else
                 {
-                    if (System.IO.File.Exists(TestValuepath) == true)
+                    if (System.IO.File.Exists(NetworkFilePath) == true)
                     {
-                        File.Copy(TestValuepath, LocalRibbonDLL, true);
+                        File.Copy(NetworkFilePath, LocalUpdaterPath, true);
                     }
                 }
 
 
-                if (System.IO.File.Exists(LocalRibbonDLL) == true)
+                if (System.IO.File.Exists(LocalUpdaterPath) == true)
                 {
 
 
@@ -1787,15 +1785,15 @@ namespace Revit.GARRILOR
 
                     //Utilities
 
-                    OriginalRibbonDLL = Localpath + "Contents\\2022Ribbon.dll";
-                    TestValuepath = datatoconvert + "2022Ribbon.dll";
+                    LocalLibraryPath = Localpath + "Contents\\2022Ribbon.dll";
+                    NetworkFilePath = NetworkAddinsPath + "2022Ribbon.dll";
 
-                    NetworkDateAndTime = File.GetLastWriteTime(OriginalRibbonDLL);
+                    LocalDateAndTime = File.GetLastWriteTime(LocalLibraryPath);
 
-                    if (System.IO.File.Exists(TestValuepath) == true)
+                    if (System.IO.File.Exists(NetworkFilePath) == true)
                     {
-                        PdataDateAndTime = File.GetLastWriteTime(TestValuepath);
-                        switch (DateTime.Compare(NetworkDateAndTime, PdataDateAndTime))
+                        NetworkDateAndTime = File.GetLastWriteTime(NetworkFilePath);
+                        switch (DateTime.Compare(LocalDateAndTime, NetworkDateAndTime))
                         {
                             case -1:
                                 {
@@ -1803,7 +1801,7 @@ namespace Revit.GARRILOR
                                     // and the Bridge check is skipped. A newer Bridge.dll also
                                     // starts it, without returning.
                                     Process pRun = new Process();
-                                    pRun.StartInfo.FileName = LocalRibbonDLL;
+                                    pRun.StartInfo.FileName = LocalUpdaterPath;
                                     pRun.Start();
 
                                     return;
@@ -1822,19 +1820,19 @@ namespace Revit.GARRILOR
 
                     //Bridge 
 
-                    OriginalRibbonDLL = Localpath + "Contents\\2022Bridge.dll";
-                    TestValuepath = datatoconvert + "2022Bridge.dll";
+                    LocalLibraryPath = Localpath + "Contents\\2022Bridge.dll";
+                    NetworkFilePath = NetworkAddinsPath + "2022Bridge.dll";
 
-                    NetworkDateAndTime = File.GetLastWriteTime(OriginalRibbonDLL);
-                    if (System.IO.File.Exists(TestValuepath) == true)
+                    LocalDateAndTime = File.GetLastWriteTime(LocalLibraryPath);
+                    if (System.IO.File.Exists(NetworkFilePath) == true)
                     {
-                        PdataDateAndTime = File.GetLastWriteTime(TestValuepath);
-                        switch (DateTime.Compare(NetworkDateAndTime, PdataDateAndTime))
+                        NetworkDateAndTime = File.GetLastWriteTime(NetworkFilePath);
+                        switch (DateTime.Compare(LocalDateAndTime, NetworkDateAndTime))
                         {
                             case -1:
                                 {
                                     Process pRun = new Process();
-                                    pRun.StartInfo.FileName = LocalRibbonDLL;
+                                    pRun.StartInfo.FileName = LocalUpdaterPath;
                                     pRun.Start();
 
 
@@ -1909,30 +1907,29 @@ namespace Revit.GARRILOR
             {
 
 
-                Array CollectAllYourPeriodLines = null;
-                List<string> WithEveryPeriod = new List<string>();
+                string[] IniFileLines = null;
+                List<string> IniLines = new List<string>();
 
-                CollectAllYourPeriodLines = File.ReadAllLines(INIPathToRead);
-                IEnumerable<string> ReadTheData = CollectAllYourPeriodLines as IEnumerable<string>;
-                WithEveryPeriod.AddRange(ReadTheData);
-                Array.Clear(CollectAllYourPeriodLines, 0, CollectAllYourPeriodLines.Length);
-
+                IniFileLines = File.ReadAllLines(INIPathToRead);
+                IniLines.AddRange(IniFileLines);
+                Array.Clear(IniFileLines, 0, IniFileLines.Length);
 
 
 
-                for (int i = 0; i <= (WithEveryPeriod.Count - 1); i++)
+
+                for (int i = 0; i <= (IniLines.Count - 1); i++)
                 {
 
                     // Matching is case-sensitive (Binary) here, while WriteorCreateValueAndIni
                     // matches with CompareMethod.Text, so a key written with different casing can
                     // be found by the writer but not by this reader.
-                    if (Strings.InStr(WithEveryPeriod[i],  "[" + ParameterName + "]=", CompareMethod.Binary) > 0)
+                    if (Strings.InStr(IniLines[i],  "[" + ParameterName + "]=", CompareMethod.Binary) > 0)
                     {
                         // Strings.Mid is 1-based, so starting at the key's position + name length
                         // + 3 skips "[", the name, "]" and "=" and lands on the first value char.
                         // Example: "[ToolBarName]=BradeRia" has the key at 1 and name length 11,
                         // Mid from 15 returns "BradeRia"; text before "[" is skipped too.
-                        ReadValue = Strings.Mid(WithEveryPeriod[i], Strings.InStr(WithEveryPeriod[i], "[" + ParameterName + "]=", CompareMethod.Binary) + Strings.Len(ParameterName) + 3);
+                        ReadValue = Strings.Mid(IniLines[i], Strings.InStr(IniLines[i], "[" + ParameterName + "]=", CompareMethod.Binary) + Strings.Len(ParameterName) + 3);
                         break;
                     }
                 }
@@ -1942,28 +1939,23 @@ namespace Revit.GARRILOR
 
         public static bool WriteorCreateValueAndIni(string IniFilePath, string ParameterName, string ValueToWrite)
         {
-            Array CollectAllYourPeriodLines = null;
-            List<string> WithEveryPeriod = new List<string>();
+            string[] IniFileLines = null;
+            List<string> IniLines = new List<string>();
             if (File.Exists(IniFilePath))
             {
-                CollectAllYourPeriodLines = File.ReadAllLines(IniFilePath);
-                IEnumerable<string> ReadTheData = CollectAllYourPeriodLines as IEnumerable<string>;
-                WithEveryPeriod.AddRange(ReadTheData);
-                Array.Clear(CollectAllYourPeriodLines, 0, CollectAllYourPeriodLines.Length);
+                IniFileLines = File.ReadAllLines(IniFilePath);
+                IniLines.AddRange(IniFileLines);
+                Array.Clear(IniFileLines, 0, IniFileLines.Length);
 
-                int RowToEdit;
                 int ItIsFound;
                 ItIsFound = -1;
-                string Wardude = null;
-                Wardude = "Not Found";
-                RowToEdit = 0;
 
-                for (int i = 0; i <= (WithEveryPeriod.Count - 1); i++)
+                for (int i = 0; i <= (IniLines.Count - 1); i++)
                 {
                     // Matching here ignores case. When a key is found, that line is rewritten in
                     // place; otherwise a new line is appended, and the whole file is rewritten in
                     // UTF-16.
-                    if (Strings.InStr(WithEveryPeriod[i],  "[" + ParameterName + "]=", CompareMethod.Text) > 0)
+                    if (Strings.InStr(IniLines[i],  "[" + ParameterName + "]=", CompareMethod.Text) > 0)
                     {
                         ItIsFound = i;
                         break;
@@ -1972,19 +1964,17 @@ namespace Revit.GARRILOR
 
                 if (ItIsFound == -1)
                 {
-                    WithEveryPeriod.Insert(WithEveryPeriod.Count, "[" + ParameterName + "]=" + ValueToWrite);
+                    IniLines.Insert(IniLines.Count, "[" + ParameterName + "]=" + ValueToWrite);
                 }
                 else
                 {
-                    WithEveryPeriod[ItIsFound] = "[" + ParameterName + "]=" + ValueToWrite;
+                    IniLines[ItIsFound] = "[" + ParameterName + "]=" + ValueToWrite;
                 }
 
 
 
-                CollectAllYourPeriodLines = WithEveryPeriod.ToArray();
-                IEnumerable<string> ToWriteData = null as IEnumerable<string>;
-                ToWriteData = CollectAllYourPeriodLines as IEnumerable<string>;
-                File.WriteAllLines(IniFilePath, ToWriteData, System.Text.Encoding.Unicode);
+                IniFileLines = IniLines.ToArray();
+                File.WriteAllLines(IniFilePath, IniFileLines, System.Text.Encoding.Unicode);
 
 
 
@@ -1992,11 +1982,9 @@ namespace Revit.GARRILOR
             }
             else
             {
-                WithEveryPeriod.Add("[" + ParameterName + "]=" + ValueToWrite);
-                CollectAllYourPeriodLines = WithEveryPeriod.ToArray();
-                IEnumerable<string> ToWriteData = null as IEnumerable<string>;
-                ToWriteData = CollectAllYourPeriodLines as IEnumerable<string>;
-                File.WriteAllLines(IniFilePath, ToWriteData, System.Text.Encoding.Unicode);
+                IniLines.Add("[" + ParameterName + "]=" + ValueToWrite);
+                IniFileLines = IniLines.ToArray();
+                File.WriteAllLines(IniFilePath, IniFileLines, System.Text.Encoding.Unicode);
                 return true;
             }
         }

@@ -18,35 +18,35 @@ namespace Revit.GARRILOR
             // Created before the try, so a failure here throws out of Execute instead of showing
             // the message box.
             System.IO.Directory.CreateDirectory(path);
-            var year = "2022";
+            var year = GARRILORRibbon.VersionYear;
             try
             {
-                var updterPath = path + year + "BradeRiaWebUpdtr.exe";
+                var updaterPath = path + year + "BradeRiaWebUpdtr.exe";
                 // A documents path on C: is written first with temp as fallback; otherwise temp is
                 // tried first.
-                if (updterPath.Contains("C:"))
+                if (updaterPath.Contains("C:"))
                 {
                     try
                     {
-                        System.IO.File.WriteAllBytes(updterPath, Ribbon.Properties.Resources._2022DaltaZa);
+                        System.IO.File.WriteAllBytes(updaterPath, Ribbon.Properties.Resources._2022DaltaZa);
                     }
                     catch (Exception)
                     {
-                        updterPath = System.IO.Path.GetTempPath() + year + "BradeRiaWebUpdtr.exe";
-                        System.IO.File.WriteAllBytes(updterPath, Ribbon.Properties.Resources._2022DaltaZa);
+                        updaterPath = System.IO.Path.GetTempPath() + year + "BradeRiaWebUpdtr.exe";
+                        System.IO.File.WriteAllBytes(updaterPath, Ribbon.Properties.Resources._2022DaltaZa);
                     }
                 }
                 else
                 {
                     try
                     {
-                        updterPath = System.IO.Path.GetTempPath() + year + "BradeRiaWebUpdtr.exe";
-                        System.IO.File.WriteAllBytes(updterPath, Ribbon.Properties.Resources._2022DaltaZa);
+                        updaterPath = System.IO.Path.GetTempPath() + year + "BradeRiaWebUpdtr.exe";
+                        System.IO.File.WriteAllBytes(updaterPath, Ribbon.Properties.Resources._2022DaltaZa);
                     }
                     catch (Exception)
                     {
-                        updterPath = path + year + "BradeRiaWebUpdtr.exe";
-                        System.IO.File.WriteAllBytes(updterPath, Ribbon.Properties.Resources._2022DaltaZa);
+                        updaterPath = path + year + "BradeRiaWebUpdtr.exe";
+                        System.IO.File.WriteAllBytes(updaterPath, Ribbon.Properties.Resources._2022DaltaZa);
                     }
                 }
                 var oInf = new System.Diagnostics.ProcessStartInfo();
@@ -62,7 +62,7 @@ namespace Revit.GARRILOR
                 }
 
                 oInf.UseShellExecute = true;
-                oInf.FileName = updterPath;
+                oInf.FileName = updaterPath;
                 // If starting fails, such as when the elevation prompt is declined, retry once
                 // unelevated.
                 try
