@@ -62,9 +62,9 @@ Public Class RFAutomation
     'Private Functions
     Public Function Execute(ByVal uiapp As UIApplication) As Result
         'Get process details
-        Dim RFAutomationLogPath As String = Nothing
-        RFAutomationLogPath = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
-        Dim strRFOutputFolder As String = RFAutomationLogPath & "\BradeRia Files\RFAutomation\Logs\"
+        Dim MyDocumentsPath As String = Nothing
+        MyDocumentsPath = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
+        Dim strRFOutputFolder As String = MyDocumentsPath & "\BradeRia Files\RFAutomation\Logs\"
         ' CreateDirectory builds the whole folder chain and does nothing when it already exists.
         My.Computer.FileSystem.CreateDirectory(strRFOutputFolder)
         ' One log per calendar month; month 3 gives "-3_RFAutomationLog.txt" with no leading zero.
@@ -86,7 +86,7 @@ Public Class RFAutomation
 
 
             'Get list of automation tasks from RFAutomationTaskList.txt
-            Dim RFAutomationFilePath As String = RFAutomationLogPath & "\BradeRia Files\RFAutomation\RFAutomationTaskList.txt"
+            Dim RFAutomationFilePath As String = MyDocumentsPath & "\BradeRia Files\RFAutomation\RFAutomationTaskList.txt"
 
             Dim ListOfAllRFAutomationTasks As New List(Of RFAutomationTask)
             ListOfAllRFAutomationTasks.Clear()
@@ -333,9 +333,9 @@ Public Class RFAutomation
     Private Function RunAllRFAutomationTasks(ByVal uiapp As UIApplication, ByVal ListOfAllRFAutomationTasks As List(Of RFAutomationTask)) As List(Of String)
         Dim ListOfAllErrors As New List(Of String)
         Dim anyErrorsAtStartUp As Object = False
-        Dim RFAutomationLogPath As String = Nothing
-        RFAutomationLogPath = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
-        Dim strRFOutputFolder As String = RFAutomationLogPath & "\BradeRia Files\RFAutomation\Logs\"
+        Dim MyDocumentsPath As String = Nothing
+        MyDocumentsPath = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
+        Dim strRFOutputFolder As String = MyDocumentsPath & "\BradeRia Files\RFAutomation\Logs\"
         My.Computer.FileSystem.CreateDirectory(strRFOutputFolder)
         Dim strLogFilePath As String = strRFOutputFolder & Date.Now.Year.ToString & "-" & Date.Now.Month.ToString & "_RFAutomationLog.txt"
 
@@ -427,9 +427,9 @@ Public Class RFAutomation
                             ' becomes "Tower", and the local is "Tower_<Revit user name>.rvt"
                             ' directly in the Documents folder.
                             rvtfilenameOnly = rvtfilenameOnly.Substring(0, rvtfilenameOnly.Length - 4)
-                            Dim filePathUserAddInFix As String = "_" & uiapp.Application.Username & ".rvt"
+                            Dim LocalFileNameSuffix As String = "_" & uiapp.Application.Username & ".rvt"
                             'Check the filename
-                            Dim LocalModelFileName As String = RFAutomationLogPath & "\" & rvtfilenameOnly & filePathUserAddInFix
+                            Dim LocalModelFileName As String = MyDocumentsPath & "\" & rvtfilenameOnly & LocalFileNameSuffix
                             Dim LocalModelPath As ModelPath = ModelPathUtils.ConvertUserVisiblePathToModelPath(LocalModelFileName)
                             ' An existing local is deleted so each run starts from a fresh copy of
                             ' central. If the delete fails, LocalModelPath points back at the
@@ -502,9 +502,9 @@ Public Class RFAutomation
     ''' on completion.
     ''' </summary>
     Private Sub RunAllTasksForModel(ByVal uiapp As UIApplication, ByVal CurrentModel As Document, ByVal CurrentRFAutomationModel As RFAutomationModel, ByVal ListOfAllRFAutomationTasks As List(Of RFAutomationTask))
-        Dim RFAutomationLogPath As String = Nothing
-        RFAutomationLogPath = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
-        Dim strRFOutputFolder As String = RFAutomationLogPath & "\BradeRia Files\RFAutomation\Logs\"
+        Dim MyDocumentsPath As String = Nothing
+        MyDocumentsPath = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
+        Dim strRFOutputFolder As String = MyDocumentsPath & "\BradeRia Files\RFAutomation\Logs\"
         My.Computer.FileSystem.CreateDirectory(strRFOutputFolder)
         Dim strLogFilePath As String = strRFOutputFolder & Date.Now.Year.ToString & "-" & Date.Now.Month.ToString & "_RFAutomationLog.txt"
         For Each Task As RFAutomationTask In ListOfAllRFAutomationTasks
@@ -551,7 +551,7 @@ Public Class RFAutomation
                         Dim RFExportCurrentModel As String = ""
                         Dim RFExportLinkedModels As String = ""
                         Dim RFExportRevit As String = ""
-                        Dim RFDETFile As String = ""
+                        Dim RFRemoveCADLinks As String = ""
                         Dim RFSubfolderState As String = ""
                         Dim RFSubfolderValue As String = ""
                         Dim RFNWC As String = ""
@@ -559,7 +559,7 @@ Public Class RFAutomation
                         Dim RFWholeProject As String = ""
                         Dim RFAutoSplit As String = ""
                         Dim RFSelectedViewList As String = ""
-                        Dim RFSaveNWCHidden As String = ""
+                        Dim RFIncludeNWCLinks As String = ""
                         Dim RFSaveLocation As String = ""
 
                         ' FunctionParameters is one comma-separated row. Quoted fields are
@@ -585,7 +585,7 @@ Public Class RFAutomation
                                 RFExportCurrentModel = currentRow(0)
                                 RFExportLinkedModels = currentRow(1)
                                 RFExportRevit = currentRow(2)
-                                RFDETFile = currentRow(3)
+                                RFRemoveCADLinks = currentRow(3)
                                 RFSubfolderState = currentRow(4)
                                 RFSubfolderValue = currentRow(5)
                                 RFNWC = currentRow(6)
@@ -593,7 +593,7 @@ Public Class RFAutomation
                                 RFWholeProject = currentRow(8)
                                 RFAutoSplit = currentRow(9)
                                 RFSelectedViewList = currentRow(10)
-                                RFSaveNWCHidden = currentRow(11)
+                                RFIncludeNWCLinks = currentRow(11)
                                 RFSaveLocation = currentRow(12)
 
                                 Dim RFExportForm As ExportForm = New ExportForm(uiapp, "RFProjects")
@@ -635,7 +635,7 @@ Public Class RFAutomation
                                 Else
                                     RFExportForm.ExportRVTCheckBox.Checked = True
                                 End If
-                                If RFDETFile = "1" Then
+                                If RFRemoveCADLinks = "1" Then
                                     RFExportForm.RemoveCADLinksCheckBox.Checked = True
                                 Else
                                     RFExportForm.RemoveCADLinksCheckBox.Checked = False
@@ -695,7 +695,7 @@ Public Class RFAutomation
                                 For Each DocIndex As Integer In TempViewNamesIndexList
                                     RFExportForm.ViewNamesCheckedListBox.SetItemChecked(DocIndex, True)
                                 Next
-                                If RFSaveNWCHidden = "1" Then
+                                If RFIncludeNWCLinks = "1" Then
                                     RFExportForm.IncludeNWCLinksCheckBox.Checked = True
                                 Else
                                     RFExportForm.IncludeNWCLinksCheckBox.Checked = False
@@ -753,15 +753,15 @@ Public Class RFAutomation
 
                             ' Create a list of assemblies that the script should have access to,
                             ' add this one
-                            Dim currenAssembly As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
+                            Dim currentAssembly As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
                             ' The script is compiled in memory against this add-in and every
                             ' assembly it references, which gives it the Revit API types. The
                             ' compiler objects are declared As Object, so their member calls are
                             ' late-bound. Each compiled script stays loaded in Revit's AppDomain
                             ' until the process ends.
-                            CompilerParams.ReferencedAssemblies.Add(currenAssembly.Location)
+                            CompilerParams.ReferencedAssemblies.Add(currentAssembly.Location)
                             ' add all assemblies this one refers to
-                            For Each ass As Reflection.AssemblyName In currenAssembly.GetReferencedAssemblies()
+                            For Each ass As Reflection.AssemblyName In currentAssembly.GetReferencedAssemblies()
                                 Dim loadedAssembly As Reflection.Assembly = Reflection.Assembly.Load(ass)
                                 CompilerParams.ReferencedAssemblies.Add(loadedAssembly.Location)
                             Next
@@ -832,7 +832,7 @@ Public Class RFAutomation
 
                 'At this point, the task has been done and we can delete it from the list of pending tasks.
                 FileRoutines.WriteorCreateLog(strLogFilePath, "[Revit " & uiapp.Application.VersionNumber & ": " & "COMPLETED TASK]" & vbTab & ModelDetails)
-                Dim RFAutomationFilePath As String = RFAutomationLogPath & "\BradeRia Files\RFAutomation\RFAutomationTaskList.txt"
+                Dim RFAutomationFilePath As String = MyDocumentsPath & "\BradeRia Files\RFAutomation\RFAutomationTaskList.txt"
                 ' The line is removed once the task has been attempted, whether or not the model
                 ' opened or the tool succeeded. Failures reach only the log, so a failed task is
                 ' not retried on the next run.
@@ -930,9 +930,9 @@ Public Class RFAutomation
         If (tdArgs IsNot Nothing) Then
             sDialogText = tdArgs.Message
             'write a file to record the error
-            Dim RFAutomationLogPath As String = Nothing
-            RFAutomationLogPath = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
-            Dim strRFOutputFolder As String = RFAutomationLogPath & "\BradeRia Files\RFAutomation\Logs\"
+            Dim MyDocumentsPath As String = Nothing
+            MyDocumentsPath = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
+            Dim strRFOutputFolder As String = MyDocumentsPath & "\BradeRia Files\RFAutomation\Logs\"
             My.Computer.FileSystem.CreateDirectory(strRFOutputFolder)
             Dim strLogFilePath As String = strRFOutputFolder & Date.Now.Year.ToString & "-" & Date.Now.Month.ToString & "_RFAutomationLog.txt"
             'Add an error message to the log file
@@ -962,9 +962,9 @@ Public Class RFAutomation
         Dim fmas = fa.GetFailureMessages()
 
         For Each fma In fmas
-            Dim RFAutomationLogPath As String = Nothing
-            RFAutomationLogPath = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
-            Dim strRFOutputFolder As String = RFAutomationLogPath & "\BradeRia Files\RFAutomation\Logs\"
+            Dim MyDocumentsPath As String = Nothing
+            MyDocumentsPath = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
+            Dim strRFOutputFolder As String = MyDocumentsPath & "\BradeRia Files\RFAutomation\Logs\"
             My.Computer.FileSystem.CreateDirectory(strRFOutputFolder)
             Dim strLogFilePath As String = strRFOutputFolder & Date.Now.Year.ToString & "-" & Date.Now.Month.ToString & "_RFAutomationLog.txt"
             'Add an error message to the log file
