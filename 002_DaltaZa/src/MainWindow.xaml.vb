@@ -18,9 +18,9 @@ Public Class MainWindow
 
     Dim UserAppDataPath As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
     Dim AppDataPath As String = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-    Dim PerUserAddinFolder As String = UserAppDataPath & "\Autodesk\Revit\Addins\2021\"
-    Dim PerUserInstallFolder As String = UserAppDataPath & "\Autodesk\Revit\Addins\2021\ZenvarexToolsForRevit2021.bundle\Contents\"
-    Dim PerComputerInstallFolder As String = AppDataPath & "\Autodesk\ApplicationPlugins\ZenvarexToolsForRevit2021.bundle\Contents\"
+    Dim PerUserAddinFolder As String = UserAppDataPath & "\Autodesk\Revit\Addins\" & VersionYear & "\"
+    Dim PerUserInstallFolder As String = UserAppDataPath & "\Autodesk\Revit\Addins\" & VersionYear & "\ZenvarexToolsForRevit" & VersionYear & ".bundle\Contents\"
+    Dim PerComputerInstallFolder As String = AppDataPath & "\Autodesk\ApplicationPlugins\ZenvarexToolsForRevit" & VersionYear & ".bundle\Contents\"
 
 
     Dim ProgMax As Integer
@@ -208,37 +208,37 @@ Public Class MainWindow
 StartUpdate:
 
 
-        Dim myArray() As String
-        ReDim Preserve myArray(0)
+        Dim UpdateList() As String
+        ReDim Preserve UpdateList(0)
         Dim j As Integer = 0
 
         If IsNewerVersion(WebVersion_ParameterXfmr, CurrentVersion_ParameterXfmr) Or PerformForceUpdate = True Or UseAlternateMethod = True Then
-            ReDim Preserve myArray(j)
-            myArray(j) = VersionYear & "ParameterXfmr.dll"
+            ReDim Preserve UpdateList(j)
+            UpdateList(j) = VersionYear & "ParameterXfmr.dll"
             j = j + 1
         End If
 
         If IsNewerVersion(WebVersion_AddIns, CurrentVersion_AddIns) Or PerformForceUpdate = True Or UseAlternateMethod = True Then
-            ReDim Preserve myArray(j)
-            myArray(j) = VersionYear & "AddIns.dll"
+            ReDim Preserve UpdateList(j)
+            UpdateList(j) = VersionYear & "AddIns.dll"
             j = j + 1
         End If
 
         If IsNewerVersion(WebVersion_Bridge, CurrentVersion_Bridge) Or PerformForceUpdate = True Or UseAlternateMethod = True Then
-            ReDim Preserve myArray(j)
-            myArray(j) = VersionYear & "Bridge.dll"
+            ReDim Preserve UpdateList(j)
+            UpdateList(j) = VersionYear & "Bridge.dll"
             j = j + 1
         End If
 
         If IsNewerVersion(WebVersion_FormGraph, CurrentVersion_FormGraph) Or PerformForceUpdate = True Or UseAlternateMethod = True Then
-            ReDim Preserve myArray(j)
-            myArray(j) = VersionYear & "FormGraph.dll"
+            ReDim Preserve UpdateList(j)
+            UpdateList(j) = VersionYear & "FormGraph.dll"
             j = j + 1
         End If
 
         If IsNewerVersion(WebVersion_Ribbon, CurrentVersion_Ribbon) Or PerformForceUpdate = True Then
-            ReDim Preserve myArray(j)
-            myArray(j) = VersionYear & "Ribbon.dll"
+            ReDim Preserve UpdateList(j)
+            UpdateList(j) = VersionYear & "Ribbon.dll"
             j = j + 1
         End If
 
@@ -258,7 +258,7 @@ StartUpdate:
             Try
                 Dim UpdateFolder As String
 
-                If File.Exists(PerUserAddinFolder & "ZenvarexToolsForRevit2021.addin") Then
+                If File.Exists(PerUserAddinFolder & "ZenvarexToolsForRevit" & VersionYear & ".addin") Then
                     UpdateFolder = PerUserInstallFolder
                 Else
                     UpdateFolder = PerComputerInstallFolder
@@ -319,10 +319,10 @@ StartUpdate:
                 Dim UpdatedFiles As List(Of String) = New List(Of String)
 
                 Dim myCount As Integer = 1
-                For Each myFile In myArray
+                For Each myFile In UpdateList
                     If UpdateCancelled Then Exit For
                     CancelDisable = False
-                    LabelMessage = "Downloading file " & myCount & " of " & myArray.Length
+                    LabelMessage = "Downloading file " & myCount & " of " & UpdateList.Length
                     Me.Dispatcher.BeginInvoke(New UpdateUIDelegate(AddressOf UpdateUI))
 
                     If MyFileDownload.DownloadFileWithProgress("https://www.revittools.example/updates/" & myFile, UpdateDownloadFolder & myFile) Then
@@ -348,7 +348,7 @@ StartUpdate:
                 Dim i As Integer = 1
                 For Each filename In UpdatedFiles
 TryAgain:
-                    LabelMessage = "Updating File " & i & " of " & myArray.Length
+                    LabelMessage = "Updating File " & i & " of " & UpdateList.Length
                     Me.Dispatcher.BeginInvoke(New UpdateUIDelegate(AddressOf UpdateUI))
                     Dim UpdateFileName As String = UpdateFolder & filename
                     Dim AlternateFileName As String = strPath & "\BradeRia Files\Updates\" & VersionYear & "UpdatedLibraries\" & filename

@@ -369,7 +369,7 @@ RetryUpdate:
                 End If
 
                 If IO.File.Exists(OutputPath) Or InstallOffline Then
-                    Dim CanWriteFile As Boolean = False
+                    Dim fileIsLocked As Boolean = False
                     Try
 
                         Dim iFileNo1 As Short = FreeFile()
@@ -388,12 +388,12 @@ RetryUpdate:
 
                         Else
 
-                            CanWriteFile = True
+                            fileIsLocked = True
 
                         End If
                     End Try
 
-                    If CanWriteFile Then
+                    If fileIsLocked Then
 
                         LabelMessage = "Keep this window open and close Revit to continue..."
                         Dispatcher.BeginInvoke(New UpdateUIDelegate(AddressOf UpdateUI))
